@@ -34,9 +34,11 @@ Public Class Form1
             For Index = 0 To HexBytes.Length - 1
                 Command.Data(Index) = Convert.ToByte(HexBytes(Index), 16)
             Next
-            SKStatus = USBCtr.CommandCtr_Binary(Command, Response, Class_USBCtr.ERROR_TYPE.ERR_CHECK, CMDType)
+            SKStatus = USBCtr.CommandCtr_Binary(Command, Response, _
+                                               Class_USBCtr.ERROR_TYPE.ERR_CHECK, CMDType)
         Else
-            SKStatus = USBCtr.CommandCtr_String(CommandTextBox.Text, Response, Class_USBCtr.ERROR_TYPE.ERR_CHECK, CMDType)
+            SKStatus = USBCtr.CommandCtr_String(CommandTextBox.Text, Response, _
+                                               Class_USBCtr.ERROR_TYPE.ERR_CHECK, CMDType)
         End If
         ShowStatus(SKStatus)
         If (SKStatus = Class_USBCtr.SKIO_STS_SUCCESS) Then
