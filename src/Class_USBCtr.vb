@@ -1,7 +1,8 @@
 Option Explicit On
 
 ''' <summary>
-''' Wraps one device handle in the native library. DeviceID is NONE_DEVICE until an open succeeds.
+''' Wraps one device handle in the native library. DeviceID is NONE_DEVICE until an open succeeds,
+''' and again after a close.
 ''' </summary>
 Public Class Class_USBCtr
     Public Enum DEVICECTR_TYPE
@@ -82,6 +83,7 @@ Public Class Class_USBCtr
         ' Any open handle is closed first, so an open request also reopens the device.
         If (DeviceID <> NONE_DEVICE) Then
             SKStatus = SkCommIo_CloseDevice(DeviceID)
+            DeviceID = NONE_DEVICE
         End If
         If (USBCtrType = DEVICECTR_TYPE.DEVICE_OPEN) Then
             SKStatus = SkCommIo_OpenDevice(DeviceID, TergetDriver)

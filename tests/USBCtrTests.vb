@@ -41,5 +41,7 @@ Public Class USBCtrTests
         USBCtr.USB_ConnectControl(Class_USBCtr.DEVICECTR_TYPE.DEVICE_OPEN)
         Assert.Equal(0L, USBCtr.USB_ConnectControl(Class_USBCtr.DEVICECTR_TYPE.DEVICE_OPEN))
         Assert.Equal(0L, USBCtr.CommandCtr_String("R", Response, Class_USBCtr.ERROR_TYPE.ERR_NONE_CHECK))
+        Assert.Equal(0L, USBCtr.USB_ConnectControl(Class_USBCtr.DEVICECTR_TYPE.DEVICE_CLOSE))
+        Assert.Equal(0L, USBCtr.USB_ConnectControl(Class_USBCtr.DEVICECTR_TYPE.DEVICE_CLOSE))
     End Sub
 End Class
