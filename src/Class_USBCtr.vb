@@ -51,8 +51,8 @@ Public Class Class_USBCtr
     Public CommandString As String
     Public NAKType As Byte
     Public ReceiveBuffer As COMM_CODE
-    Public ReceiveTimeout As Integer = 500
-    Public SendTimeout As Integer = 500
+    Public ReceiveTimeout As Integer = TIME_OUT
+    Public SendTimeout As Integer = TIME_OUT
 
     Private Declare Function SkCommIo_OpenDevice Lib "SkCommIo" _
                  (ByRef hSkDevice As Integer, _
@@ -235,9 +235,9 @@ Public Class Class_USBCtr
         ' The timeout chosen here stays in the ReceiveTimeout field, so after a download command
         ' the next ACK wait also uses 6000 ms.
         If (CMDType = CMD_TYPE.CMD_NORMAL) Then
-            ReceiveTimeout = 500
+            ReceiveTimeout = TIME_OUT
         Else
-            ReceiveTimeout = 6000
+            ReceiveTimeout = DL_TIME_OUT
         End If
         ReceiveBuffer.Length = MAX_RESBUF_SIZE
         SKStatus = SkCommIo_RecvData(DeviceID, ReceiveBuffer.Data(0), _
