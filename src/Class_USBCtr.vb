@@ -79,7 +79,7 @@ Public Class Class_USBCtr
 
     Public Function USB_ConnectControl(ByVal USBCtrType As DEVICECTR_TYPE) As Long
         Dim SKStatus As Long = SKIO_STS_SUCCESS
-        Dim RecBytes As Long
+        Dim RecvStatus As Long
         ' Any open handle is closed first, so an open request also reopens the device.
         If (DeviceID <> NONE_DEVICE) Then
             SKStatus = SkCommIo_CloseDevice(DeviceID)
@@ -94,10 +94,10 @@ Public Class Class_USBCtr
                     ' Length is in/out: the buffer capacity going in and the bytes received coming
                     ' back, so it is reset before every read.
                     ReceiveBuffer.Length = MAX_RESBUF_SIZE
-                    RecBytes = SkCommIo_RecvData(DeviceID, ReceiveBuffer.Data(0), ReceiveBuffer.Length, 10)
-                    If ((RecBytes = SKIO_STS_SUCCESS) Or (RecBytes = SKIO_STS_WAIT_TIMEOUT)) Then
+                    RecvStatus = SkCommIo_RecvData(DeviceID, ReceiveBuffer.Data(0), ReceiveBuffer.Length, 10)
+                    If ((RecvStatus = SKIO_STS_SUCCESS) Or (RecvStatus = SKIO_STS_WAIT_TIMEOUT)) Then
                     Else
-                        SKStatus = RecBytes
+                        SKStatus = RecvStatus
                         Exit Do
                     End If
                 Loop While (ReceiveBuffer.Length <> 0)
