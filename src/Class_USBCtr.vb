@@ -224,10 +224,10 @@ Public Class Class_USBCtr
     End Function
 
     ''' <summary>
-    ''' The parameter named ReceiveBuffer hides the field, so the response is written into the
-    ''' caller's buffer. Its Data must already hold at least MAX_RESBUF_SIZE bytes.
+    ''' The response is written into the caller's buffer, not the ReceiveBuffer field. Its Data must
+    ''' already hold at least MAX_RESBUF_SIZE bytes.
     ''' </summary>
-    Private Function ResponseReceiveCtrl(ByRef ReceiveBuffer As COMM_CODE, _
+    Private Function ResponseReceiveCtrl(ByRef Response As COMM_CODE, _
                                          Optional ByVal CMDType As CMD_TYPE _
                                           = CMD_TYPE.CMD_NORMAL) As Long
 
@@ -239,9 +239,9 @@ Public Class Class_USBCtr
         Else
             ReceiveTimeout = DL_TIME_OUT
         End If
-        ReceiveBuffer.Length = MAX_RESBUF_SIZE
-        SKStatus = SkCommIo_RecvData(DeviceID, ReceiveBuffer.Data(0), _
-                                  ReceiveBuffer.Length, ReceiveTimeout)
+        Response.Length = MAX_RESBUF_SIZE
+        SKStatus = SkCommIo_RecvData(DeviceID, Response.Data(0), _
+                                  Response.Length, ReceiveTimeout)
         ResponseReceiveCtrl = SKStatus
 
     End Function
