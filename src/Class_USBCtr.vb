@@ -196,10 +196,7 @@ Public Class Class_USBCtr
 
     Private Function CommandSendCtrl(ByRef SendBuffer As COMM_CODE) As Long
 
-        Dim SKStatus As Long
-
-        SKStatus = SkCommIo_SendData(DeviceID, SendBuffer.Data(0), SendBuffer.Length, SendTimeout)
-        CommandSendCtrl = SKStatus
+        CommandSendCtrl = SkCommIo_SendData(DeviceID, SendBuffer.Data(0), SendBuffer.Length, SendTimeout)
 
     End Function
 
@@ -231,7 +228,6 @@ Public Class Class_USBCtr
                                          Optional ByVal CMDType As CMD_TYPE _
                                           = CMD_TYPE.CMD_NORMAL) As Long
 
-        Dim SKStatus As Long
         ' The timeout chosen here stays in the ReceiveTimeout field, so after a download command
         ' the next ACK wait also uses 6000 ms.
         If (CMDType = CMD_TYPE.CMD_NORMAL) Then
@@ -240,9 +236,8 @@ Public Class Class_USBCtr
             ReceiveTimeout = DL_TIME_OUT
         End If
         Response.Length = MAX_RESBUF_SIZE
-        SKStatus = SkCommIo_RecvData(DeviceID, Response.Data(0), _
+        ResponseReceiveCtrl = SkCommIo_RecvData(DeviceID, Response.Data(0), _
                                   Response.Length, ReceiveTimeout)
-        ResponseReceiveCtrl = SKStatus
 
     End Function
 
